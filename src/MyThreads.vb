@@ -100,7 +100,7 @@ Class TScanRecords
 
     Public Sub TryThread()
         Try
-            tcom.ExecuteReader()
+            dr = tcom.ExecuteReader()
         Catch ex As Threading.ThreadAbortException
         Finally
             ff.Close()

@@ -182,7 +182,7 @@ Public Class class1
                 Case FieldType.int
                     Me.size = 4
                 Case FieldType.numeric
-                    Me.size = IIf(Me.size = 0, 18, size)
+                    Me.size = IIf(size = 0, 18, size)
                 Case Else
                     Me.size = size
             End Select
@@ -771,11 +771,11 @@ Public Class class1
         End If
     End Function
 
+    Private stw2 As ReportCell() 'row or section that did not fit: printed first on the next page
     Public Delegate Function getrow(ByVal rowkind As ReportRowKind) As ReportCell()
     Function PrintPageByRow(ByVal e As Printing.PrintPageEventArgs, ByVal getrowproc As getrow, ByRef irow As Integer, ByRef ihead As Integer, ByRef ifoot As Integer)
         Dim secw As Single
         Dim secheight As Single = 0
-        Dim stw2 As ReportCell() = Nothing
         Dim ypos As Single = e.MarginBounds.Top
         Dim stw As ReportCell() 'row: read from database
         ' Print Header:
@@ -807,6 +807,7 @@ Public Class class1
                 stw2 = Nothing
                 ypos += secheight
             Else
+                stw2 = stw
                 e.HasMorePages = True
                 Exit While
             End If
@@ -825,7 +826,6 @@ Public Class class1
     Function PrintPageBySec(ByVal e As Printing.PrintPageEventArgs, ByVal getsecproc As getsec, ByVal secperpage As Integer, ByRef isec As Integer) As Object
         Dim secw As Single
         Dim secheight As Single = 0
-        Dim stw2 As ReportCell() = Nothing
         Dim ypos As Single = e.MarginBounds.Top
         Dim stw As ReportCell() 'row: read from database
         secw = CSng(e.MarginBounds.Height / secperpage)
@@ -848,6 +848,7 @@ Public Class class1
                 ypos += secw
                 isec += 1
             Else
+                stw2 = stw
                 e.HasMorePages = True
                 Exit While
             End If
@@ -1210,7 +1211,7 @@ Public Class class1
 
 
     Function SLeapYear(ByVal SYear As Integer) As Boolean
-        Return IIf(SYear + 1 = 0, True, False)
+        Return IIf((SYear + 1) Mod 4 = 0, True, False)
     End Function
     Function MLeapYear(ByVal MYear As Integer) As Boolean
         Return IIf(MYear Mod 4 = 0, True, False)
