@@ -2,7 +2,7 @@ Imports System.Reflection
 
 ''' <summary>
 ''' Closes the modal windows (MsgBox, print preview, dialogs) that a call under test opens, noting
-''' each one's caption and text, and hands each to an optional action before closing it.
+''' each one's caption and text; given an action, hands each window to it instead, to answer or close.
 ''' </summary>
 Public Class Dialogs
     Implements IDisposable
@@ -22,8 +22,7 @@ Public Class Dialogs
                 If fi.FieldType Is GetType(String) Then st &= "|" & fi.GetValue(f)
             Next
             Shown.Add(st)
-            If act IsNot Nothing Then act(f)
-            f.Close()
+            If act Is Nothing Then f.Close() Else act(f)
         Next
     End Sub
 

@@ -44,6 +44,7 @@ Public Class ProgramTests
                                    Dim doc As PrintDocument = CType(f, PrintPreviewDialog).Document
                                    first = PrintToImages(doc)
                                    again = PrintToImages(doc)
+                                   f.Close()
                                End Sub)
             Start.Main(New String() {DosFile(80)})
         End Using
