@@ -119,7 +119,7 @@ Public Class RecClass
     Public FieldCount As Integer
 
     Public Sub New(ByVal tablename As String, Optional ByVal code As String = "")
-        TableName = tablename
+        Me.TableName = tablename
         ReDim FieldDefs(MaxTableFields)
         FieldDefs = GetTableStruct(tablename)
         FieldCount = FieldDefs.Length

@@ -594,14 +594,16 @@ Public Class class1
     Sub deleterecord(ByVal _tablename As String, ByVal _condition As String, Optional ByVal iflog As Boolean = False)
         Dim dr As SqlClient.SqlDataReader
         If iflog Then
-            initconnection()
-            sqlcom.CommandText = "select code from " & _tablename & " where " & _condition
-            dr = sqlcom.ExecuteReader
+            Dim conn As SqlClient.SqlConnection = New SqlClient.SqlConnection
+            Dim com As SqlClient.SqlCommand = New SqlClient.SqlCommand
+            initmanualconnection(conn, com)
+            com.CommandText = "select code from " & _tablename & " where " & _condition
+            dr = com.ExecuteReader
 
             Do While dr.Read
                 setlog(LogKind.Delete, _tablename, dr("code").ToString)
             Loop
-            sqlcon.Close()
+            conn.Close()
         End If
         initconnection()
         sqlcom.CommandText = "delete from " & _tablename & " where " & _condition

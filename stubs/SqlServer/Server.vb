@@ -21,17 +21,14 @@ Public Module Server
         Engine.Init()
         Dim listener As New TcpListener(IPAddress.Loopback, port)
         listener.Start()
-        AddHandler Console.CancelKeyPress, Sub(s, e) listener.Stop()
+        ' Ctrl-C or kill ends the process; every statement is already committed to its SQLite file.
         Console.WriteLine("listening on 127.0.0.1:" & port)
-        Try
-            Do
-                Dim c As TcpClient = listener.AcceptTcpClient()
-                Dim t As New Thread(AddressOf New Session(c).Run)
-                t.IsBackground = True
-                t.Start()
-            Loop
-        Catch ex As Exception When TypeOf ex Is SocketException OrElse TypeOf ex Is ObjectDisposedException
-        End Try
+        Do
+            Dim c As TcpClient = listener.AcceptTcpClient()
+            Dim t As New Thread(AddressOf New Session(c).Run)
+            t.IsBackground = True
+            t.Start()
+        Loop
     End Sub
 End Module
 
@@ -93,7 +90,8 @@ Public Class Session
                 End Select
                 out.Send(s, packetSize)
             Loop
-        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is EndOfStreamException
+        Catch ex As Exception ' connection closed by the client, or a request this stand-in cannot read
+            If Not TypeOf ex Is IOException Then Console.Error.WriteLine(ex.Message)
         Finally
             If db IsNot Nothing Then db.Close()
             client.Close()
@@ -128,7 +126,7 @@ Public Class Session
         Return True
     End Function
 
-    ' RPC request: procedure by name, parameters as NVARCHAR/INT values.
+    ' RPC request: procedure by name, parameters as NVARCHAR or INT values.
     Private Sub Rpc(ByVal d() As Byte)
         Dim p As Integer = BitConverter.ToInt32(d, 0)
         Dim n As Integer = BitConverter.ToUInt16(d, p) : p += 2
@@ -147,38 +145,12 @@ Public Class Session
             Dim type As Byte = d(p) : p += 1
             Dim v As Object = DBNull.Value
             Select Case type
-                Case &HE7, &HEF, &HA7, &HAF, &HA5, &HAD
-                    Dim big As Boolean = BitConverter.ToUInt16(d, p) = &HFFFF
-                    p += 2 + If(type = &HA5 OrElse type = &HAD, 0, 5)
-                    Dim bytes As New List(Of Byte)
-                    If big Then
-                        Dim total As ULong = BitConverter.ToUInt64(d, p) : p += 8
-                        If total <> ULong.MaxValue Then
-                            Do
-                                Dim k As Integer = BitConverter.ToInt32(d, p) : p += 4
-                                If k = 0 Then Exit Do
-                                bytes.AddRange(d.Skip(p).Take(k)) : p += k
-                            Loop
-                            v = bytes.ToArray()
-                        End If
-                    Else
-                        n = BitConverter.ToUInt16(d, p) : p += 2
-                        If n <> &HFFFF Then v = d.Skip(p).Take(n).ToArray() : p += n
-                    End If
-                    If TypeOf v Is Byte() AndAlso type <> &HA5 AndAlso type <> &HAD Then
-                        v = If(type = &HE7 OrElse type = &HEF, Encoding.Unicode, Encoding.Default).GetString(v)
-                    End If
-                Case &H26, &H68, &H6D, &H6A, &H6C
-                    p += If(type = &H6A OrElse type = &H6C, 3, 1)
-                    n = d(p) : p += 1
-                    If n > 0 Then
-                        Select Case type
-                            Case &H26 : v = If(n = 8, BitConverter.ToInt64(d, p), If(n = 4, BitConverter.ToInt32(d, p), If(n = 2, BitConverter.ToInt16(d, p), CLng(d(p)))))
-                            Case &H68 : v = d(p) <> 0
-                            Case &H6D : v = If(n = 8, BitConverter.ToDouble(d, p), BitConverter.ToSingle(d, p))
-                            Case Else : v = New Decimal(BitConverter.ToInt32(d, p + 1), BitConverter.ToInt32(d, p + 5), BitConverter.ToInt32(d, p + 9), d(p) = 0, d(p - 2))
-                        End Select
-                    End If
+                Case &HE7, &HEF, &HA7, &HAF ' N/VARCHAR, N/CHAR: max length, collation, length, text
+                    n = BitConverter.ToUInt16(d, p + 7) : p += 9
+                    If n <> &HFFFF Then v = If(type = &HE7 OrElse type = &HEF, Encoding.Unicode, Encoding.Default).GetString(d, p, n) : p += n
+                Case &H26 ' INTN
+                    n = d(p + 1) : p += 2
+                    If n > 0 Then v = If(n = 8, BitConverter.ToInt64(d, p), If(n = 4, BitConverter.ToInt32(d, p), If(n = 2, BitConverter.ToInt16(d, p), CLng(d(p)))))
                     p += n
                 Case Else
                     Throw New IOException("unsupported RPC parameter type " & type)

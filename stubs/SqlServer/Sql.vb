@@ -33,7 +33,7 @@ Public Class Engine
 
 #Region "databases"
     Shared Sub Init()
-        For Each t As Type In {GetType(FnLeft), GetType(FnRight), GetType(FnGetDate), GetType(FnDatePart), GetType(FnObjectId), GetType(FnDbName)}
+        For Each t As Type In {GetType(FnLeft), GetType(FnGetDate), GetType(FnDatePart), GetType(FnObjectId), GetType(FnDbName)}
             SqliteFunction.RegisterFunction(t)
         Next
         If FindDb("master") Is Nothing Then Open("master").Close()
@@ -51,12 +51,9 @@ Public Class Engine
     End Function
 
     Shared Function Open(ByVal db As String) As SqliteConnection
+        ' WAL: readers (such as a transaction left open) do not block the other sessions' writes
         Dim c As New SqliteConnection("Data Source=" & Path.Combine(DataDir, db & ".sqlite") & ";Journal Mode=WAL")
         c.Open()
-        Using cmd As SqliteCommand = c.CreateCommand()
-            cmd.CommandText = "PRAGMA busy_timeout=30000"
-            cmd.ExecuteNonQuery()
-        End Using
         Return c
     End Function
 
@@ -235,10 +232,8 @@ Public Class Engine
             End If
             If t.Kind = "w"c AndAlso nx = "(" Then
                 Select Case t.Low
-                    Case "left", "right" : s = "tsql_" & t.Low
+                    Case "left" : s = "tsql_left"
                     Case "substring" : s = "substr"
-                    Case "len" : s = "length"
-                    Case "isnull" : s = "ifnull"
                     Case "datepart"
                         If i + 3 < upto AndAlso ts(i + 3).T = "," Then
                             o.Add("datepart") : o.Add("(") : o.Add("'" & ts(i + 2).Id & "'")
@@ -305,14 +300,14 @@ Public Class Engine
         If TypeOf ex Is SqlError Then
             num = CType(ex, SqlError).Number
         Else
-            Dim pats() As String = {"no such table", "no such column", "already exists", "UNIQUE", "syntax error"}
-            Dim nums() As Integer = {208, 207, 2714, 2627, 102}
+            Dim pats() As String = {"no such table", "no such column", "ambiguous column", "already exists", "UNIQUE", "syntax error"}
+            Dim nums() As Integer = {208, 207, 209, 2714, 2627, 102}
             For k As Integer = 0 To pats.Length - 1
                 If msg.Contains(pats(k)) Then num = nums(k)
             Next
         End If
         out.Error(num, msg)
-        Console.Error.WriteLine(ex.ToString())
+        Console.Error.WriteLine("error " & num & ": " & msg)
     End Sub
 
     ' IF [NOT] EXISTS (select ...)
@@ -365,7 +360,7 @@ Public Class Engine
 
     Private Sub Exec(ByVal st As List(Of Tok), ByVal sql As String, ByVal out As TdsOut)
         Select Case st(0).Low
-            Case "select", "with"
+            Case "select"
                 Catalog(st)
                 Dim rs As ResultSet = Query(Tr(st))
                 out.Result(rs)
@@ -533,13 +528,7 @@ Public Class Engine
         Dim i As Integer = 2
         Select Case st(1).Low
             Case "table" : Run("DROP TABLE " & Q(ObjName(st, i)))
-            Case "index" ' DROP INDEX table.name or name ON table
-                If st.Count > 4 AndAlso st(3).T = "." Then
-                    Run("DROP INDEX " & Q(st(2).Id & "." & st(4).Id))
-                Else
-                    i = 4
-                    Run("DROP INDEX " & Q(ObjName(st, i) & "." & st(2).Id))
-                End If
+            Case "index" : Run("DROP INDEX " & Q(st(2).Id & "." & st(4).Id)) ' DROP INDEX table.name
             Case "function"
                 Dim n As String = ObjName(st, i)
                 Functions()
@@ -659,17 +648,6 @@ Public Class FnLeft
     End Function
 End Class
 
-<SqliteFunction(Name:="tsql_right", Arguments:=2, FuncType:=FunctionType.Scalar)>
-Public Class FnRight
-    Inherits SqliteFunction
-    Public Overrides Function Invoke(ByVal a() As Object) As Object
-        If TypeOf a(0) Is DBNull Then Return a(0)
-        Dim s As String = Convert.ToString(a(0), Engine.Inv)
-        Dim n As Integer = Math.Max(0, Math.Min(s.Length, CInt(a(1))))
-        Return s.Substring(s.Length - n)
-    End Function
-End Class
-
 <SqliteFunction(Name:="getdate", Arguments:=0, FuncType:=FunctionType.Scalar)>
 Public Class FnGetDate
     Inherits SqliteFunction
@@ -686,15 +664,11 @@ Public Class FnDatePart
         Dim d As DateTime = DateTime.Parse(Convert.ToString(a(1), Engine.Inv), Engine.Inv)
         Select Case CStr(a(0)).ToLowerInvariant()
             Case "year", "yy", "yyyy" : Return d.Year
-            Case "quarter", "qq", "q" : Return (d.Month - 1) \ 3 + 1
             Case "month", "mm", "m" : Return d.Month
-            Case "dayofyear", "dy", "y" : Return d.DayOfYear
             Case "day", "dd", "d" : Return d.Day
-            Case "weekday", "dw" : Return d.DayOfWeek + 1
             Case "hour", "hh" : Return d.Hour
             Case "minute", "mi", "n" : Return d.Minute
             Case "second", "ss", "s" : Return d.Second
-            Case "millisecond", "ms" : Return d.Millisecond
         End Select
         Throw New SqlError(155, "'" & CStr(a(0)) & "' is not a recognized datepart option.")
     End Function

@@ -1,0 +1,206 @@
+Imports System.IO
+
+Public Class DatabaseTests
+    Private Sub Logs()
+        Db.Table("fieldlog", Db.Text("tablename"), Db.Text("field"), Db.Text("datelog"), Db.Int("opr"), Db.Int("coderec"), Db.Text("oldvalue"))
+        Db.Table("userlog", Db.Text("tablename"), Db.Text("datelog"), Db.Int("opr"), Db.Text("kind", 1), Db.Int("coderec"))
+    End Sub
+
+    <Fact>
+    Sub RecordsAreWrittenReadUpdatedWithBothLogsAndDeleted()
+        Dim c As class1 = Db.Use()
+        Logs()
+        Db.Table("people", Db.Text("name"), Db.Int("age"))
+        c.setinsertrecord("people", "name,age", "N'علي',30", True)
+        Dim code2 As String = c.getinsertrecord("people", "", "name", True)
+        Assert.Equal("2", code2)
+        Assert.Equal("علي", c.getfield("name", "people", "code=1"))
+        Assert.True(c.findrecord("people", "code", "1"))
+        Assert.False(c.findrecordcond("people", "code", "age>40"))
+        c.updaterecord("people", "name='رضا',age=31", "code=1", True, True)
+        Assert.Equal("رضا", c.getfield("name", "people", "code=1"))
+        Assert.Equal("علي", c.getfield("oldvalue", "fieldlog", "field='name' and coderec=1"))
+        Assert.Equal("30", c.getfield("oldvalue", "fieldlog", "field='age' and coderec=1"))
+        c.deleterecord("people", "code=2", True)
+        Assert.False(c.findrecord("people", "code", "2"))
+        Assert.Equal("I,I,U,D", String.Join(",", Rows(c, "select kind from userlog order by code")))
+        Assert.Equal(1, Rows(c, "select code from people").Count)
+    End Sub
+
+    Private Function Rows(ByVal c As class1, ByVal sql As String) As List(Of String)
+        Dim found As New List(Of String)
+        c.scanrecords(sql)
+        Do While class1.dr0.Read
+            found.Add(class1.dr0(0).ToString)
+        Loop
+        c.scanrecords()
+        Return found
+    End Function
+
+    <Fact>
+    Sub DefTableAddsAndAltersColumnsOnlyWhenTheyChange()
+        Dim c As class1 = Db.Use()
+        Assert.Single(Db.Table("stock", Db.Text("name", 20)))
+        c.setinsertrecord("stock", "name", "'pen'")
+        Dim shown As New List(Of String)
+        For i = 1 To 2
+            Using d As New Dialogs
+                c.DefTable("stock", Db.Text("name", 40), New class1.FieldDef("price", class1.FieldType.numeric, 12, 2))
+                shown.AddRange(d.Shown)
+            End Using
+        Next
+        Assert.Equal(2, shown.Count)
+        Assert.Contains("Column name Updated", shown(0))
+        Assert.Contains("Column price added", shown(1))
+        Dim defs As class1.FieldDef() = c.GetTableStruct("stock")
+        Assert.Equal("code,name,price", String.Join(",", defs.Select(Function(f) f.name)))
+        Assert.Equal(40, defs(1).size)
+        Assert.Equal(12, defs(2).size)
+        Assert.Equal("0.00", c.getfield("price", "stock", "name='pen'"))
+        Assert.True(c.TableExist("stock"))
+        Assert.False(c.TableExist("nostock"))
+    End Sub
+
+    <Fact>
+    Sub DefIndexCreatesAndRecreatesChangedIndexes()
+        Dim c As class1 = Db.Use()
+        Db.Table("goods", Db.Text("name"), Db.Int("kind"))
+        Using d As New Dialogs
+            Assert.True(c.DefIndex("goods", "ix_name", "name"))
+            Assert.True(c.DefIndex("goods", "ix_name", "name"))
+            Assert.True(c.DefIndex("goods", "ix_name", "kind, name"))
+            Assert.Equal(2, d.Shown.Count)
+        End Using
+        Assert.False(c.DefIndex("nogoods", "ix", "name"))
+    End Sub
+
+    <Fact>
+    Sub DatabaseIsDefinedOnceAndBackedUp()
+        Dim c As class1 = Db.Use()
+        Assert.True(c.DatabaseExist("dostest"))
+        Assert.False(c.DatabaseExist("nodb"))
+        Dim file As String = Path.GetTempFileName()
+        Assert.True(c.BackupDB("dostest", file))
+        Assert.True(New FileInfo(file).Length > 0)
+        Assert.False(c.BackupDB("", file))
+    End Sub
+
+    <Fact>
+    Sub RecClassReadsSetsAndSavesARow()
+        Dim c As class1 = Db.Use()
+        Db.Table("books", Db.Text("title"), Db.Int("pages"))
+        c.setinsertrecord("books", "title,pages", "'Golestan',200")
+        Dim book As New RecClass("books", "1")
+        Assert.Equal("Golestan", book.GetValue("TITLE"))
+        Assert.True(book.SetField("pages", 250))
+        Assert.False(book.SetField("missing", 1))
+        Assert.True(book.Save())
+        Assert.Equal("250", c.getfield("pages", "books", "code=1"))
+        Assert.False(New RecClass("books").Read("9"))
+    End Sub
+
+    <Fact>
+    Sub TScanRecordsHandsBackTheReader()
+        Dim c As class1 = Db.Use()
+        Db.Table("cities", Db.Text("name"))
+        c.setinsertrecord("cities", "name", "'Tabriz'")
+        Dim scan As TScanRecords
+        Using d As New Dialogs(Sub(f) f.Controls.OfType(Of Button)().First().PerformClick())
+            scan = New TScanRecords("select name from cities")
+        End Using
+        Assert.True(scan.dr.Read())
+        Assert.Equal("Tabriz", scan.dr("name"))
+    End Sub
+
+    <Fact>
+    Sub ShamsitodayReadsTheServerDate()
+        Dim c As class1 = Db.Use()
+        Dim n As DateTime = DateTime.Now
+        Assert.Equal(c.M2S(n.Year, n.Month, n.Day), c.shamsitoday())
+        Assert.Matches("^\d{8}-\d{6}$", c.shamsitoday(True))
+    End Sub
+
+    <Fact>
+    Sub GetAccessGrantsDirectlyUntilExpiryOrThroughAnEqualUser()
+        Dim c As class1 = Db.Use()
+        Db.Table("AccessKind", Db.Text("name"))
+        c.SetAccessKinds()
+        Assert.Equal("چاپ قبض", c.getfield("name", "AccessKind", "code=4"))
+        Db.Table("users", Db.Text("username"), Db.Int("userequal"))
+        Db.Table("accessuser", Db.Int("opr"), Db.Int("kind"), Db.Text("expire"))
+        c.setinsertrecord("users", "username,userequal", "'admin',0")
+        c.setinsertrecord("users", "username,userequal", "'ali',0")
+        c.setinsertrecord("users", "username,userequal", "'reza',2")
+        c.setinsertrecord("accessuser", "opr,kind,expire", "2,4,''")
+        c.setinsertrecord("accessuser", "opr,kind,expire", "2,23,'13000101-000000'")
+        Assert.True(c.GetAccess(class1.AccessKind.PrintGabz, 2))
+        Assert.False(c.GetAccess(class1.AccessKind.CreateBackup, 2))
+        Assert.True(c.GetAccess(class1.AccessKind.PrintGabz, 3))
+        Assert.False(c.GetAccess(class1.AccessKind.EditUsers, 3))
+        Assert.True(c.isadmin("1"))
+        Assert.False(c.ismodir("2"))
+    End Sub
+
+    <Fact>
+    Sub CombosAndGridsAreFilledFromQueries()
+        Dim c As class1 = Db.Use()
+        Db.Table("menu", Db.Text("name"), Db.Text("field"))
+        c.setinsertrecord("menu", "name,field", "'Tehran','city'")
+        c.setinsertrecord("menu", "name,field", "'Shiraz','city'")
+        c.setinsertrecord("menu", "name,field", "'Red','color'")
+        Dim f As New Form, cm As New ComboBox, grid As New DataGrid
+        f.Controls.AddRange(New Control() {cm, grid})
+        f.Show()
+        c.fillmenu(cm, "city", "2")
+        Assert.Equal(3, cm.Items.Count)
+        Assert.Equal("Shiraz", cm.Text)
+        Assert.Equal("Tehran", c.GetMenuName("menu", "1"))
+        Dim dv As New DataView
+        c.filldatagrid(dv, grid, "select code,name from menu where field='city'", "", True, New class1.GridColumn("radif"), New class1.GridColumn("name", "name", 50))
+        Assert.Equal(2, dv.Count)
+        Assert.Equal("2", dv(1)("radif").ToString())
+        c.gotocodeingrid(dv, grid, "2")
+        Assert.Equal(1, grid.CurrentRowIndex)
+        c.filldatagridnew(dv, grid, "select name from menu", "", True, New class1.GridColumn("name"))
+        Assert.Equal(3, dv.Count)
+        f.Dispose()
+    End Sub
+
+    <Fact>
+    Sub AccountNamesComeFromEveryLevelOfTheNumber()
+        Dim c As class1 = Db.Use()
+        Db.Table("h_sar", Db.Text("shom", 16), Db.Text("title"))
+        c.setinsertrecord("h_sar", "shom,title", "'0001000000000000','bank'")
+        c.setinsertrecord("h_sar", "shom,title", "'0001000200000000','melli'")
+        Assert.Equal("bank - melli", c.GetHesOnv("2"))
+        Assert.Equal("2", c.GetSmallShombyCode("0001", "2"))
+        Assert.Equal("3", c.GetNewShom("0001"))
+    End Sub
+
+    <Fact>
+    Sub SetformtextTakesCaptionsFromLangtext()
+        Dim c As class1 = Db.Use()
+        Db.Table("langtext", Db.Text("english"), Db.Text("farsi"), Db.Text("arabic"), Db.Text("kurdish"))
+        c.setinsertrecord("langtext", "english,farsi", "'Save',N'ثبت'")
+        Dim f As New Form, b As New Button With {.Text = "Save"}
+        f.Controls.Add(b)
+        c.setformtext(f)
+        Assert.Equal("ثبت", b.Text)
+        Assert.Equal(RightToLeft.Yes, f.RightToLeft)
+    End Sub
+
+    <Fact>
+    Sub LogsAreNamedByDateWrittenAndViewed()
+        Dim c As class1 = Db.Use()
+        Dim name As String = c.LogGetaName("t")
+        Assert.Contains("t" & c.shamsitoday(), name)
+        c.LogAdd2(name, "first")
+        c.LogAdd2(name, "second")
+        Assert.Equal(New String() {"first", "second"}, File.ReadAllLines(name))
+        Using d As New Dialogs
+            Assert.True(c.ViewLog(name))
+            Assert.Single(d.Shown)
+        End Using
+        Assert.False(c.ViewLog(name & ".none"))
+    End Sub
+End Class
