@@ -72,6 +72,9 @@ Public Class DatabaseTests
             Assert.Equal(2, d.Shown.Count)
         End Using
         Assert.False(c.DefIndex("nogoods", "ix", "name"))
+        c.create_sq_function("fn_one", "create function fn_one() returns int as begin return 1 end")
+        c.create_sq_function("fn_one", "create function fn_one() returns int as begin return 1 end")
+        Assert.Equal("fn_one", c.getfield("name", "sysobjects", "id = object_id(N'[dbo].[fn_one]')"))
     End Sub
 
     <Fact>

@@ -60,6 +60,9 @@ Public Class FormTests
         Assert.Equal("12/05/1399", value)
         Assert.Equal("13990512", class1.DefDate1)
         Using d As New Dialogs
+            c.act(New Form, Nothing, True)
+            Assert.False(c.SetPageSetup())
+            Assert.Equal(2, d.Shown.Count)
             Assert.False(c.GetString("name", value))
             Assert.False(c.msg(class1.MsgKind.delete))
             Assert.Contains(d.Shown, Function(st) st.Contains("آيا گزينه انتخاب شده حذف شود؟"))

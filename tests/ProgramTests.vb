@@ -64,4 +64,19 @@ Public Class ProgramTests
             Assert.StartsWith("خطا", d.Shown(0))
         End Using
     End Sub
+
+    <Fact>
+    Sub PSetXMLWritesTheNamedPermissionSet()
+        Dim old As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
+        Try
+            PSetXML.Main()
+            Dim ps As New Security.NamedPermissionSet("x")
+            ps.FromXml(Security.SecurityElement.FromString(File.ReadAllText("mypermissionset.xml")))
+            Assert.Equal("MyPermissionSet", ps.Name)
+            Assert.True(CType(ps.GetPermission(GetType(Security.Permissions.SecurityPermission)), Security.Permissions.SecurityPermission).IsUnrestricted())
+        Finally
+            Environment.CurrentDirectory = old
+        End Try
+    End Sub
 End Class
