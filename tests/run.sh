@@ -12,7 +12,10 @@ pids=()
 stop() { kill "${pids[@]}" 2>/dev/null || true; [ -e "$work/krb/kdc.pid" ] && kill "$(cat "$work/krb/kdc.pid")" 2>/dev/null || true; }
 trap stop EXIT
 
-if ! lpstat -r >/dev/null 2>&1; then cupsd; sleep 2; fi
+if ! lpstat -r 2>/dev/null | grep -q "is running"; then
+  cupsd
+  for _ in $(seq 50); do lpstat -r 2>/dev/null | grep -q "is running" && break; sleep 0.2; done
+fi
 lpstat -d 2>/dev/null | grep -q destination: || { lpadmin -p PDF -E -v cups-pdf:/ -P /usr/share/ppd/cups-pdf/CUPS-PDF_opt.ppd 2>/dev/null; lpadmin -d PDF; }
 
 display=:$((100 + RANDOM % 400))
