@@ -94,6 +94,7 @@ Class TScanRecords
         bb.Top = 30
         Dim thr As New MyThread
         thr.MakeThread(ff, AddressOf TryThread, bb)
+        AddHandler ff.Shown, Sub() bb.PerformClick()
         ff.ShowDialog()
 
     End Sub

@@ -967,7 +967,7 @@ Public Class class1
         Do While dr0.Read
             Dim dr As DataRow = dv.Table.NewRow
             For i = 0 To colspecs.Length - 1
-                dr(colspecs(i).field) = dr0(colspecs(i).field).ToString
+                dr(colspecs(i).field) = If(colspecs(i).field.ToLower = "radif", (dv.Table.Rows.Count + 1).ToString, dr0(colspecs(i).field).ToString)
             Next
             dv.Table.Rows.Add(dr)
         Loop
@@ -1010,7 +1010,7 @@ Public Class class1
     Sub gotocodeingrid(ByVal dv As DataView, ByVal grid As DataGrid, ByVal code As String)
         If Trim(code) = "" Then Exit Sub
         For i = 0 To dv.Count - 1
-            If dv.Table.Rows(i)("code").ToString = Val(code) Then
+            If dv(i)("code").ToString = Val(code) Then
                 grid.CurrentRowIndex = i
                 grid.Select(i)
                 Exit Sub
@@ -1708,6 +1708,7 @@ Public Class class1
                 End If
             End If
         Next
+        If j > 0 Then a = Mid(a, 1, j - 1) & fsis(Mid(a, j))
         a = strt(a, "ٹ", " -")
         a = sinachrttowin(a, ifconvertlines)
         a = strt(a, "ٍ", "ال")
@@ -1954,7 +1955,7 @@ Public Class class1
                 lcontrol = DirectCast(cn.Controls.Item(i), Label)
                 lcontrol.Text = ""
             ElseIf cn.Controls.Item(i).Controls.Count > 0 Then
-                clearcontrols(cn.Controls.Item(i))
+                clearcontrols(cn.Controls.Item(i), withlables)
             End If
         Next i
 
@@ -2633,8 +2634,8 @@ Public Class class1
         am1 = Val(a1.Substring(3, 2))
 
         If a2 = 2 Then
-            Return CInt((ay1 * 365) + IIf(am1 < 7, am1 * 31, 186 + 30 * (am1 - 6)) + ab1 _
-                                     - ((ay0 * 365) + IIf(am0 < 7, am0 * 31, 186 + 30 * (am0 - 6)) + ab0)) + 1
+            Return CInt((ay1 * 365) + IIf(am1 < 7, (am1 - 1) * 31, 186 + 30 * (am1 - 7)) + ab1 _
+                                     - ((ay0 * 365) + IIf(am0 < 7, (am0 - 1) * 31, 186 + 30 * (am0 - 7)) + ab0)) + 1
         Else
             Return CInt((ay1 * 360) + IIf(am1 < 7, am1 * 30, 180 + 30 * (am1 - 6)) + ab1 _
                                      - ((ay0 * 360) + IIf(am0 < 7, am0 * 30, 180 + 30 * (am0 - 6)) + ab0))

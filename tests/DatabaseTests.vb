@@ -103,12 +103,13 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
-    Sub TScanRecordsHandsBackTheReader()
+    Sub TScanRecordsRunsTheCommandWhenItsDialogOpens()
         Dim c As class1 = Db.Use()
         Db.Table("cities", Db.Text("name"))
         c.setinsertrecord("cities", "name", "'Tabriz'")
         Dim scan As TScanRecords
-        Using d As New Dialogs(Sub(f) f.Controls.OfType(Of Button)().First().PerformClick())
+        Dim ticks As Integer
+        Using d As New Dialogs(Sub(f) If ticks > 10 Then f.Close() Else ticks += 1)
             scan = New TScanRecords("select name from cities")
         End Using
         Assert.True(scan.dr.Read())
@@ -162,10 +163,11 @@ Public Class DatabaseTests
         c.filldatagrid(dv, grid, "select code,name from menu where field='city'", "", True, New class1.GridColumn("radif"), New class1.GridColumn("name", "name", 50))
         Assert.Equal(2, dv.Count)
         Assert.Equal("2", dv(1)("radif").ToString())
+        dv.Sort = "name"
         c.gotocodeingrid(dv, grid, "2")
-        Assert.Equal(1, grid.CurrentRowIndex)
-        c.filldatagridnew(dv, grid, "select name from menu", "", True, New class1.GridColumn("name"))
-        Assert.Equal(3, dv.Count)
+        Assert.Equal(0, grid.CurrentRowIndex)
+        c.filldatagridnew(dv, grid, "select name from menu", "", True, New class1.GridColumn("radif"), New class1.GridColumn("name"))
+        Assert.Equal("3", dv.Table.Rows(2)("radif").ToString())
         f.Dispose()
     End Sub
 

@@ -34,6 +34,8 @@ Public Class DateTests
     Sub BetwdateCountsDaysAndTimesAreFormatted()
         Assert.Equal(32, c.betwdate("13990101", "13990201"))
         Assert.Equal(30, c.betwdate("13990101", "13990201", 360))
+        Assert.Equal(4, c.betwdate("14030630", "14030702"))
+        Assert.Equal(10, c.betwdate("14021225", "14030105"))
         Assert.Equal("12:34:56", c.gettime4view("13990101-123456"))
         Assert.Equal("00:00", c.gettime4view("13990101"))
         Assert.Equal("123456", c.gettime4save("12:34:56"))

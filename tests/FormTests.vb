@@ -16,8 +16,8 @@ Public Class FormTests
     <Fact>
     Sub SetFormWiresDateNumberAndChangedControls()
         Dim f As New Form, ok As New Button, tdate As New TextBox With {.Name = "tdate1"}, tnum As New TextBox With {.Name = "tnum1"}
-        Dim box As New GroupBox, cm As New ComboBox
-        box.Controls.AddRange(New Control() {tdate, tnum, cm})
+        Dim box As New GroupBox, cm As New ComboBox, lab As New Label With {.Text = "x"}
+        box.Controls.AddRange(New Control() {tdate, tnum, cm, lab})
         f.Controls.AddRange(New Control() {box, ok})
         c.SetForm(f, FormBorderStyle.FixedDialog, ok, Nothing, True)
         Assert.Equal(RightToLeft.Yes, f.RightToLeft)
@@ -39,8 +39,9 @@ Public Class FormTests
         Assert.True(f.Visible)
         c.SetControls2NotChanged(f)
         Assert.False(c.ContentChanged(f))
-        c.clearcontrols(f)
+        c.clearcontrols(f, True)
         Assert.Equal("", tnum.Text)
+        Assert.Equal("", lab.Text)
         c.enablecontrols(box, False)
         Assert.False(cm.Enabled)
         f.Dispose()

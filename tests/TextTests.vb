@@ -19,6 +19,11 @@ Public Class TextTests
     End Sub
 
     <Fact>
+    Sub SinatowinKeepsANumberAtTheLineEndInOrder()
+        Assert.Equal("345 بام", Sina(False, &HF4, &H91, &H93, &H20, &H83, &H84, &H85))
+    End Sub
+
+    <Fact>
     Sub N2aSpellsNumbersInPersian()
         Assert.Equal("بيست و يك", c.n2a(21))
         Assert.Equal("يك هزار و سيصد و هشتاد و پنج", c.n2a(-1385))
