@@ -1,15 +1,10 @@
 Imports System.IO
 
 Public Class DatabaseTests
-    Private Sub Logs()
-        Db.Table("fieldlog", Db.Text("tablename"), Db.Text("field"), Db.Text("datelog"), Db.Int("opr"), Db.Int("coderec"), Db.Text("oldvalue"))
-        Db.Table("userlog", Db.Text("tablename"), Db.Text("datelog"), Db.Int("opr"), Db.Text("kind", 1), Db.Int("coderec"))
-    End Sub
-
     <Fact>
     Sub RecordsAreWrittenReadUpdatedWithBothLogsAndDeleted()
         Dim c As class1 = Db.Use()
-        Logs()
+        Db.Schema()
         Db.Table("people", Db.Text("name"), Db.Int("age"))
         c.setinsertrecord("people", "name,age", "N'علي',30", True)
         Dim code2 As String = c.getinsertrecord("people", "", "name", True)
@@ -127,11 +122,9 @@ Public Class DatabaseTests
     <Fact>
     Sub GetAccessGrantsDirectlyUntilExpiryOrThroughAnEqualUser()
         Dim c As class1 = Db.Use()
-        Db.Table("AccessKind", Db.Text("name"))
+        Db.Schema()
         c.SetAccessKinds()
         Assert.Equal("چاپ قبض", c.getfield("name", "AccessKind", "code=4"))
-        Db.Table("users", Db.Text("username"), Db.Int("userequal"))
-        Db.Table("accessuser", Db.Int("opr"), Db.Int("kind"), Db.Text("expire"))
         c.setinsertrecord("users", "username,userequal", "'admin',0")
         c.setinsertrecord("users", "username,userequal", "'ali',0")
         c.setinsertrecord("users", "username,userequal", "'reza',2")
@@ -148,7 +141,7 @@ Public Class DatabaseTests
     <Fact>
     Sub CombosAndGridsAreFilledFromQueries()
         Dim c As class1 = Db.Use()
-        Db.Table("menu", Db.Text("name"), Db.Text("field"))
+        Db.Schema()
         c.setinsertrecord("menu", "name,field", "'Tehran','city'")
         c.setinsertrecord("menu", "name,field", "'Shiraz','city'")
         c.setinsertrecord("menu", "name,field", "'Red','color'")
@@ -174,7 +167,7 @@ Public Class DatabaseTests
     <Fact>
     Sub AccountNamesComeFromEveryLevelOfTheNumber()
         Dim c As class1 = Db.Use()
-        Db.Table("h_sar", Db.Text("shom", 16), Db.Text("title"))
+        Db.Schema()
         c.setinsertrecord("h_sar", "shom,title", "'0001000000000000','bank'")
         c.setinsertrecord("h_sar", "shom,title", "'0001000200000000','melli'")
         Assert.Equal("bank - melli", c.GetHesOnv("2"))
@@ -185,7 +178,7 @@ Public Class DatabaseTests
     <Fact>
     Sub SetformtextTakesCaptionsFromLangtext()
         Dim c As class1 = Db.Use()
-        Db.Table("langtext", Db.Text("english"), Db.Text("farsi"), Db.Text("arabic"), Db.Text("kurdish"))
+        Db.Schema()
         c.setinsertrecord("langtext", "english,farsi", "'Save',N'ثبت'")
         Dim f As New Form, b As New Button With {.Text = "Save"}
         f.Controls.Add(b)
