@@ -955,11 +955,6 @@ Public Class class1
 
         For i = 0 To colspecs.Length - 1
             dv.Table.Columns.Add(New DataColumn(colspecs(i).field))
-            If colspecs(i).field.ToLower = "radif" Then
-                For j = 0 To dv.Table.Rows.Count - 1
-                    dv.Table.Rows(j)("radif") = j + 1
-                Next
-            End If
         Next
 
 
