@@ -348,8 +348,12 @@ Public Class ClassReport
         SqlCon = New SqlConnection("workstation id=" & Me.SystemName & ";packet size=4096;integrated security=SSPI;data source=" & Chr(34) & Me.DataSource & Chr(34) & ";persist security info=False;initial catalog=" & Chr(34) & Me.DataBase & Chr(34))
         If SqlCon.State = ConnectionState.Closed Then SqlCon.Open()
         Dim SqlD_Adapter As New SqlDataAdapter(cmd, SqlCon)
-        SqlD_Set.Clear()
-        SqlD_Adapter.Fill(SqlD_Set)
+        SqlD_Set.Reset()
+        Try
+            SqlD_Adapter.Fill(SqlD_Set)
+        Finally
+            SqlCon.Close()
+        End Try
         Return SqlD_Set.Tables(0).Columns.Count - 1
     End Function
     ' Auto Design Report
@@ -441,6 +445,7 @@ Public Class ClassReport
             Case "footer"
                 Return Footer.Name & Value
             Case "detail"
+                Return Detail.Name & Value
             Case Else
                 Return False
         End Select
@@ -509,6 +514,7 @@ Public Class ClassReport
         Rep_Generator.Prepare()
         Rep_Viewer.WindowState = FormWindowState.Maximized
         Rep_Viewer.ShowDialog(Form)
+        Rep_Viewer.Dispose()
     End Sub
     'Save
     Private Function Save(ByVal FileSaveAs As String)

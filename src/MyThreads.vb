@@ -2,9 +2,11 @@ Imports System.Threading
 Class MyThread
     Private th1 As System.Threading.Thread
     Private oldbst As String
+    Private tproc As ThreadStart
 
     Public Sub MakeThread(ByVal myform As Form, ByVal proc As ThreadStart, ByVal ThreadButton As Button)
         th1 = New System.Threading.Thread(proc)
+        tproc = proc
         AddHandler myform.Closing, AddressOf ThreadForm_Closing
         AddHandler ThreadButton.Click, AddressOf ThreadButton_Click
         oldbst = ThreadButton.Text
@@ -13,9 +15,10 @@ Class MyThread
     Private Sub ThreadButton_Click(ByVal sender As Object, ByVal e As EventArgs)
         Select Case th1.ThreadState
             Case ThreadState.Unstarted, ThreadState.Stopped
+                If th1.ThreadState = ThreadState.Stopped Then th1 = New System.Threading.Thread(tproc)
                 th1.Start()
                 sender.text = "انصراف"
-            Case ThreadState.Running
+            Case ThreadState.Running, ThreadState.WaitSleepJoin
                 th1.Abort()
                 sender.enabled = False
                 sender.text = oldbst
@@ -60,9 +63,10 @@ Class MyThread2
     End Sub
 
     Private Sub CancelButton_Click(ByVal sender As Object, ByVal e As EventArgs)
-        If th1.ThreadState = ThreadState.Running Then
+        If th1.IsAlive Then
             th1.Abort()
             CancelButton.Visible = False
+            StartButton.Enabled = True
         End If
     End Sub
 
@@ -101,10 +105,11 @@ Class TScanRecords
 
     Public Sub TryThread()
         Try
-            dr = tcom.ExecuteReader()
+            dr = tcom.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Threading.ThreadAbortException
+            tcon.Close()
         Finally
-            ff.Close()
+            ff.BeginInvoke(New MethodInvoker(AddressOf ff.Close))
         End Try
 
 
@@ -182,9 +187,9 @@ Public Class RecClass
             If FieldDefs(i).name <> "code" Then
                 r &= IIf(r = "", "", ",") & FieldDefs(i).name & "="
                 If FieldDefs(i).type = FieldType.nchar Or FieldDefs(i).type = FieldType.nvarchar Then
-                    r &= sstr(Values(i).ToString)
+                    r &= sstr(Convert.ToString(Values(i)))
                 Else
-                    r &= zstr(Values(i).ToString)
+                    r &= zstr(Convert.ToString(Values(i)))
                 End If
             End If
         Next
@@ -215,6 +220,7 @@ Public Class ProgressWindow
         SetForm(ff, FormBorderStyle.FixedToolWindow, Nothing, Nothing, False)
         ff.Text = ""
         cc = True
+        AddHandler ff.Closed, Sub() cc = False
         ff.Controls.Add(pr)
         pr.Dock = DockStyle.Bottom
         l.Dock = DockStyle.Top

@@ -726,6 +726,8 @@ Public Class class1
                 e.Graphics.DrawImage(cell.image, x, y)
             End If
         End If
+        rectfill.Dispose()
+        bp.Dispose()
     End Sub
     Private Function printrow(ByVal e As Printing.PrintPageEventArgs, ByVal ypos As Single, ByVal ParamArray stw As ReportCell()) As Single
         Dim xpos As Single = e.MarginBounds.Right
@@ -1440,6 +1442,7 @@ Public Class class1
                 i += 1
             Loop
         End If
+        conn.Close()
         Return fieldlist
     End Function
 
@@ -1584,7 +1587,8 @@ Public Class class1
         com.CommandText = "SELECT DB_NAME(dbid) FROM master.dbo.sysdatabases where DB_NAME(dbid)='" & Replace(database, "'", "''") & "'"
         Dim dr As SqlClient.SqlDataReader = com.ExecuteReader(CommandBehavior.SingleRow)
 
-        Return dr.Read()
+        DatabaseExist = dr.Read()
+        conn.Close()
     End Function
     Sub DefDatabase(ByVal database As String)
         database = Trim(database)
@@ -1601,6 +1605,7 @@ Public Class class1
         com.ExecuteNonQuery()
         com.CommandText = "ALTER DATABASE " & database & " SET RECOVERY SIMPLE"
         com.ExecuteNonQuery()
+        conn.Close()
     End Sub
 
     Function DefIndex(ByVal tablename As String, ByVal ParamArray name_keys() As String) As Boolean
@@ -2931,7 +2936,6 @@ Public Class class1
     End Function
 
     Function isadmin(Optional ByVal usercode As String = "", Optional ByVal showmsg As Boolean = False) As Boolean
-        If System.IO.File.Exists("c:\modir.txt") Then Return True
         usercode = IIf(empty(usercode), Currentusercode, usercode)
         isadmin = getfield("username", "users", "code=" & zstr(usercode)).ToLower = "admin"
         If showmsg And Not isadmin Then msg(MsgKind.error, "اين امكان در اختيار شما نيست")

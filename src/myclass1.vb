@@ -21,6 +21,7 @@ Friend Class myclass1
         ' Text runs vertically, so its measured horizontal width is passed as the cell's length
         ' along the margin.
         Me.printstring(e, New ReportCell(1, AuthorSt1, CellAlign.Vertical, fn1, "Gray", "White", False, "Black", "", False), 20, e.MarginBounds.Top, 10, AuthorSt1Width)
+        fn1.Dispose()
     End Sub
 #End Region
 

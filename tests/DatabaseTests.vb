@@ -95,6 +95,10 @@ Public Class DatabaseTests
         Assert.True(book.Save())
         Assert.Equal("250", c.getfield("pages", "books", "code=1"))
         Assert.False(New RecClass("books").Read("9"))
+        Dim blank As New RecClass("books")
+        Assert.True(blank.SetField("title", "Bustan"))
+        Assert.True(blank.Save(, "1"))
+        Assert.Equal("Bustan", c.getfield("title", "books", "code=1"))
     End Sub
 
     <Fact>
@@ -104,11 +108,17 @@ Public Class DatabaseTests
         c.setinsertrecord("cities", "name", "'Tabriz'")
         Dim scan As TScanRecords
         Dim ticks As Integer
+        ' Mono lets a worker thread touch the dialog unless asked to check: the dialog must be closed on its own thread.
+        Control.CheckForIllegalCrossThreadCalls = True
         Using d As New Dialogs(Sub(f) If ticks > 10 Then f.Close() Else ticks += 1)
             scan = New TScanRecords("select name from cities")
         End Using
+        Control.CheckForIllegalCrossThreadCalls = False
         Assert.True(scan.dr.Read())
         Assert.Equal("Tabriz", scan.dr("name"))
+        scan.dr.Close()
+        Dim tcon As SqlClient.SqlConnection = GetType(TScanRecords).GetField("tcon", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(scan)
+        Assert.Equal(ConnectionState.Closed, tcon.State)
     End Sub
 
     <Fact>
@@ -136,6 +146,9 @@ Public Class DatabaseTests
         Assert.False(c.GetAccess(class1.AccessKind.EditUsers, 3))
         Assert.True(c.isadmin("1"))
         Assert.False(c.ismodir("2"))
+        Diagnostics.Process.Start("touch", "'c:\modir.txt'").WaitForExit()
+        Assert.False(c.isadmin("2"))
+        Diagnostics.Process.Start("rm", "'c:\modir.txt'").WaitForExit()
     End Sub
 
     <Fact>

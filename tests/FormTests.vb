@@ -89,7 +89,7 @@ Public Class FormTests
     End Sub
 
     <Fact>
-    Sub MyThread2RunsAfterConfirmAndNotWithout()
+    Sub MyThread2RunsAfterConfirmAndMyThreadRunsAgainAfterItEnds()
         Dim runs As Integer = 0
         Dim f As New Form, start As New Button, cancel As New Button
         f.Controls.AddRange(New Control() {start, cancel})
@@ -108,6 +108,14 @@ Public Class FormTests
         Assert.Equal(1, runs)
         Assert.False(start.Enabled)
         Assert.True(cancel.Visible)
+        Dim again As New Button, t1 As New MyThread
+        f.Controls.Add(again)
+        t1.MakeThread(f, Sub() Interlocked.Increment(runs), again)
+        For i = 1 To 2
+            again.PerformClick()
+            Thread.Sleep(500)
+        Next
+        Assert.Equal(3, runs)
         f.Dispose()
     End Sub
 

@@ -41,5 +41,8 @@ Public Class ReportTests
             Assert.Contains(part, texts)
         Next
         Assert.DoesNotContain("salt", texts)
+        Assert.Equal(0, r.Con_Fill("select item from sales"))
+        Dim con As SqlClient.SqlConnection = GetType(ClassReport).GetField("SqlCon", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(r)
+        Assert.Equal(ConnectionState.Closed, con.State)
     End Sub
 End Class
