@@ -5,12 +5,8 @@ Imports System.IO.File
 Imports System.Drawing.Imaging
 
 
-#Region " myclass1 (class) "
-
 Friend Class myclass1
     Inherits class1
-
-#Region " override signature "
 
     ''' <summary>
     ''' Overrides the base signature stamp, called once per printed page.
@@ -23,7 +19,5 @@ Friend Class myclass1
         Me.printstring(e, New ReportCell(1, AuthorSt1, CellAlign.Vertical, fn1, "Gray", "White", False, "Black", "", False), 20, e.MarginBounds.Top, 10, AuthorSt1Width)
         fn1.Dispose()
     End Sub
-#End Region
 
 End Class
-#End Region
