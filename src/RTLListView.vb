@@ -24,8 +24,7 @@ Public Class RTLListView
 
     Protected Overrides ReadOnly Property CreateParams() As System.Windows.Forms.CreateParams
         Get
-            Dim topOne As New CreateParams
-            topOne = MyBase.CreateParams
+            Dim topOne As CreateParams = MyBase.CreateParams
             If Mirrored Then
                 topOne.ExStyle = topOne.ExStyle Or WS_EX_LAYOUTRTL
             End If

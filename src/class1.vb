@@ -389,7 +389,7 @@ Public Class class1
             sb.ShowPanels = True
             sb.SizingGrip = False
             sb.Font = New Font(FormDefaultFont.Name, 8, FontStyle.Regular)
-            sb.Panels.Add(CType(shortcut, Shortcut).ToString & " : " & getmenutext(itemkind))
+            sb.Panels.Add(shortcut.ToString & " : " & getmenutext(itemkind))
             sb.Panels(0).AutoSize = StatusBarPanelAutoSize.Spring
         End If
     End Sub
@@ -1935,24 +1935,19 @@ Public Class class1
 
         For i = 0 To cn.Controls.Count - 1
             If TypeOf (cn.Controls.Item(i)) Is TextBox Then
-                Dim tcontrol As New TextBox
-                tcontrol = DirectCast(cn.Controls.Item(i), TextBox)
+                Dim tcontrol As TextBox = DirectCast(cn.Controls.Item(i), TextBox)
                 tcontrol.Text = ""
             ElseIf TypeOf (cn.Controls.Item(i)) Is CheckBox Then
-                Dim bcontrol As New CheckBox
-                bcontrol = DirectCast(cn.Controls.Item(i), CheckBox)
+                Dim bcontrol As CheckBox = DirectCast(cn.Controls.Item(i), CheckBox)
                 bcontrol.Checked = False
             ElseIf TypeOf (cn.Controls.Item(i)) Is ComboBox Then
-                Dim ccontrol As New ComboBox
-                ccontrol = DirectCast(cn.Controls.Item(i), ComboBox)
+                Dim ccontrol As ComboBox = DirectCast(cn.Controls.Item(i), ComboBox)
                 If ccontrol.Items.Count > 0 Then ccontrol.SelectedIndex = 0
             ElseIf TypeOf (cn.Controls.Item(i)) Is DateTimePicker Then
-                Dim dcontrol As New DateTimePicker
-                dcontrol = DirectCast(cn.Controls.Item(i), DateTimePicker)
+                Dim dcontrol As DateTimePicker = DirectCast(cn.Controls.Item(i), DateTimePicker)
                 dcontrol.Text = "00:00"
             ElseIf withlables And TypeOf (cn.Controls.Item(i)) Is Label Then
-                Dim lcontrol As New Label
-                lcontrol = DirectCast(cn.Controls.Item(i), Label)
+                Dim lcontrol As Label = DirectCast(cn.Controls.Item(i), Label)
                 lcontrol.Text = ""
             ElseIf cn.Controls.Item(i).Controls.Count > 0 Then
                 clearcontrols(cn.Controls.Item(i), withlables)
