@@ -2248,62 +2248,33 @@ Public Class class1
             Return a(n)
         ElseIf n < 100 Then
             If n Mod 10 <> 0 Then
-                Dim y As String = n2a(n Mod 10)
-                Dim x As String = a(Int(n / 10) + 18) + " و " + y
-                Return x
+                Return a(Int(n / 10) + 18) + " و " + n2a(n Mod 10)
             Else
                 Return a(Int(n / 10) + 18)
             End If
         ElseIf n < 1000 Then
             If n Mod 100 <> 0 Then
-                Dim y As String = n2a(n Mod 100)
-                Dim x As String = a(Int(n / 100) + 27) + " و " + y
-                Return x
+                Return a(Int(n / 100) + 27) + " و " + n2a(n Mod 100)
             Else
                 Return a(Int(n / 100) + 27)
             End If
         ElseIf n < 1000000 Then
             If n Mod 1000 <> 0 Then
-                Dim y, x As String
-
-                y = n2a(n Mod 1000)
-                x = n2a(Int(n / 1000))
-                Dim k As String = x + " هزار و " + y
-                Return k
-
+                Return n2a(Int(n / 1000)) + " هزار و " + n2a(n Mod 1000)
             Else
-                Dim x As String
-                x = n2a(Int(n / 1000))
-                Dim k As String = x + " هزار "
-                Return k
+                Return n2a(Int(n / 1000)) + " هزار "
             End If
         ElseIf n < 1000000000 Then
             If n Mod 1000000 <> 0 Then
-
-                Dim x, y As String
-                x = n2a(n Mod 1000000)
-                y = n2a(Int(n / 1000000))
-                Dim k As String = y + " ميليون و " + x
-                Return k
+                Return n2a(Int(n / 1000000)) + " ميليون و " + n2a(n Mod 1000000)
             Else
-                Dim x As String
-                x = n2a(Int(n / 1000000))
-                Dim k As String = x + " ميليون "
-                Return k
+                Return n2a(Int(n / 1000000)) + " ميليون "
             End If
         ElseIf n < 1000000000000 Then
             If n Mod 1000000000 <> 0 Then
-                Dim x, y As String
-                x = n2a(n Mod 1000000000)
-                y = n2a(Int(n / 1000000000))
-                Dim k As String = y + " ميليارد و " + x
-                Return k
-
+                Return n2a(Int(n / 1000000000)) + " ميليارد و " + n2a(n Mod 1000000000)
             Else
-                Dim x As String
-                x = n2a(Int(n / 1000000000))
-                Dim k As String = x + " ميليارد "
-                Return k
+                Return n2a(Int(n / 1000000000)) + " ميليارد "
             End If
         Else
             n2a = Str(n)
